@@ -118,6 +118,8 @@ Public Class CalculatorExtended
                 Exit Sub
             End If
         Next
+        ' The handler is registered once, however many groups are added.
+        RemoveHandler GroupValueChanged, AddressOf EventHandler_GroupValueChanged
         AddHandler GroupValueChanged, AddressOf EventHandler_GroupValueChanged
         GroupVariableList.Add(cGroupVar)
         For i = 0 To CalcCellList.Count - 1
@@ -140,6 +142,7 @@ Public Class CalculatorExtended
         For i = 0 To CalcCellList.Count - 1
             If CalcCellItem(i).Name = GroupItem(Index).Name Then
                 RemoveCalcCell(i)
+                Exit For
             End If
         Next
         If Index >= 0 And Index < GroupVariableList.Count Then
@@ -193,6 +196,8 @@ Public Class CalculatorExtended
             End If
         Next
         CalcVariableList.Add(cCalcVariable)
+        ' The handler is registered once, so one change raises the result event once.
+        RemoveHandler CalcCellValueChanged, AddressOf EventHandler_CalcCellValueChanged
         AddHandler CalcCellValueChanged, AddressOf EventHandler_CalcCellValueChanged
     End Sub
     Public Sub RemoveCalcCell(ByVal Index As Integer)
@@ -408,12 +413,15 @@ Public Class CalculatorExtended
                 End If
             Next
         End If
-        RaiseEvent CalculationResultChanged(Calculate(), Me.CalculatorIndex)
+        ' The result is calculated whether or not the event has a listener, as the derived
+        ' price needs it.
+        Dim dblResult As Double = Calculate()
+        RaiseEvent CalculationResultChanged(dblResult, Me.CalculatorIndex)
         ' The derived price is result / Quantity. For example, 10 / 4 gives 2.5. It is skipped
         ' when Quantity is 0, and the event is raised only when the price actually changes.
         If CalcCellValue(0, CALCITEM_QUANTITY) <> 0 Then
-            If CType(sCalculateString, Double) / CalcCellValue(0, CALCITEM_QUANTITY) <> dblDerivedPrice Then
-                dblDerivedPrice = CType(sCalculateString, Double) / CalcCellValue(0, CALCITEM_QUANTITY)
+            If dblResult / CalcCellValue(0, CALCITEM_QUANTITY) <> dblDerivedPrice Then
+                dblDerivedPrice = dblResult / CalcCellValue(0, CALCITEM_QUANTITY)
                 RaiseEvent DerivedPriceChanged(dblDerivedPrice, Me.CalculatorIndex)
             End If
         End If
@@ -816,7 +824,8 @@ RestartScan:
 
     ''' <summary>
     ''' One outer bracket pair is removed first. The split is at the first operator from position 2
-    ''' on, so a leading sign stays with the first operand.
+    ''' on that is not a sign after "(", so a leading sign stays with the first operand and "(-2)*C"
+    ''' splits at "*".
     ''' </summary>
     Private Function PrepareBasicFormulaCalculation(ByVal sSubFormula As String) As Double
         Dim i As Integer
@@ -830,7 +839,7 @@ RestartScan:
         For i = 2 To Len(sSubFormula)
             If Mid(sSubFormula, i, 1) = "*" Or Mid(sSubFormula, i, 1) = "/" Or Mid(sSubFormula, i, 1) = "+" _
                 Or Mid(sSubFormula, i, 1) = "-" Then
-                If (Not Mid(sSubFormula, i - 1, 2) = "(-" And Not Mid(sSubFormula, i - 1, 2) = "(+") Or _
+                If (Not Mid(sSubFormula, i - 1, 2) = "(-" And Not Mid(sSubFormula, i - 1, 2) = "(+") And _
                             (Not Mid(sSubFormula, i, 2) = "(-" And Not Mid(sSubFormula, i, 2) = "(+") Then
                     FirstNumber = Mid(sSubFormula, 1, i - 1)
                     SecondNumber = Mid(sSubFormula, i + 1)
@@ -852,7 +861,7 @@ RestartScan:
         For i = nOperatorPos - 1 To 1 Step -1
             If Mid(sFormula, i, 1) = "*" Or Mid(sFormula, i, 1) = "/" Or Mid(sFormula, i, 1) = "+" _
                         Or Mid(sFormula, i, 1) = "-" Then
-                If (Not Mid(sFormula, i - 1, 2) = "(-" And Not Mid(sFormula, i - 1, 2) = "(+") Or _
+                If (Not Mid(sFormula, i - 1, 2) = "(-" And Not Mid(sFormula, i - 1, 2) = "(+") And _
                             (Not Mid(sFormula, i, 2) = "(-" And Not Mid(sFormula, i, 2) = "(+") Then
                     GetPreviousOperationPos = i
                     Exit For

@@ -97,16 +97,20 @@ Public Class CalculatorNew
         Dim pos As Integer, LeftExpression As String, RightExpression As String
         Dim LeftNumResult As Double, RightNumResult As Double
         Dim operator_Renamed As String, IsNegative As String
-        ' Outer brackets are removed before the sign is read, so "(-a)" is negated.
+        ' Outer brackets are removed before the sign is read, so "(-a)" is negated. A leading
+        ' sign is read only when no operator follows it, so in "-2+3" it belongs to the first
+        ' operand, and the brackets after it are removed too, so "-(a+b)" is negated whole.
         RemoveBracket(Expression)
         '获得表达式的符号位（正负号）。
-        If Left(Expression, 1) = "+" Then
+        If F_GetOperatorPos(Expression, pos) Then
+        ElseIf Left(Expression, 1) = "+" Then
             IsNegative = "+"
             Expression = Mid(Expression, 2)
         ElseIf Left(Expression, 1) = "-" Then
             IsNegative = "-"
             Expression = Mid(Expression, 2)
         End If
+        RemoveBracket(Expression)
         '计算表达式的值，并存到NumResult中。
         If IsNumeric(Expression) Then
             '如果表达式为数字，则直接赋值给NumResult。
@@ -194,12 +198,12 @@ Public Class CalculatorNew
         ' At least a subject, one condition and one result are required.
         If UBound(sExpressionArray) < 2 Then Return False
         If Not F_StringExpressionCalc(sExpressionArray(0), CaseStr) Then Return False
-        ' The date test comes first, so a subject accepted by both IsDate and IsNumeric is
-        ' handled as a date.
-        If IsDate(CaseStr) Then
-            enumCaseType = FunctionType.DateType
-        ElseIf IsNumeric(CaseStr) Then
+        ' The number test comes first, so a subject accepted by both IsNumeric and IsDate, such
+        ' as "1.5", is handled as a number.
+        If IsNumeric(CaseStr) Then
             enumCaseType = FunctionType.NumType
+        ElseIf IsDate(CaseStr) Then
+            enumCaseType = FunctionType.DateType
         Else
             enumCaseType = FunctionType.StrType
         End If
@@ -384,13 +388,13 @@ SubModule:
             If Not F_StringExpressionCalc(SplitExpressionArray(2), Resultype) Then Return False
         End If
         ' Years and months come from calendar fields only, ignoring day and time. A first date
-        ' in March 2024 and a second in January 2023 give 1 year, and 1*12+2 = 14 months.
-        years = CInt(Microsoft.VisualBasic.DateAndTime.Year(StartDate)) - CInt(Microsoft.VisualBasic.DateAndTime.Year(FinishDate))
+        ' in January 2023 and a second in March 2024 give 1 year, and 1*12+2 = 14 months.
+        years = CInt(Microsoft.VisualBasic.DateAndTime.Year(FinishDate)) - CInt(Microsoft.VisualBasic.DateAndTime.Year(StartDate))
         If Resultype = "y" Or Resultype = "Y" Then
             NumResult = years
             Return True
         Else
-            months = CInt(Microsoft.VisualBasic.DateAndTime.Month(StartDate)) - CInt(Microsoft.VisualBasic.DateAndTime.Month(FinishDate))
+            months = CInt(Microsoft.VisualBasic.DateAndTime.Month(FinishDate)) - CInt(Microsoft.VisualBasic.DateAndTime.Month(StartDate))
             If Resultype = "m" Or Resultype = "M" Then
                 NumResult = years * 12 + months
                 Return True
@@ -458,7 +462,7 @@ SubModule:
                 operator_Renamed = Mid(Expression, pos, OperatorLength)
                 '尝试将表达式作为现有的过程变量名或流程参数名来处理，并分别将其值赋值给左右数值或日期值。
                 If F_IsVariableName(LeftExpression, LeftNumValue, LeftDateValue) Then
-                    If IsDate(LeftDateValue) Then KindOfExpression = FunctionType.DateType
+                    If IsDate(LeftDateValue) And Not IsNumeric(LeftDateValue) Then KindOfExpression = FunctionType.DateType
                 ElseIf Left(LeftExpression, 1) = """" And Right(LeftExpression, 1) = """" Then
                     If IsDate(Mid(LeftExpression, 2, LeftExpression.Length - 2)) Then KindOfExpression = FunctionType.DateType
                 End If
@@ -590,9 +594,17 @@ SubModule:
         '              这对括号相配的最右边的括号，使运算不受括号
         '              的影响。
         '如果表达式最左与最右边有多个括号则删除所有括号．
+        Dim i, a, b, c As Integer
         Do
             Expression = Expression.Trim
             If Left(Expression, 1) = "(" And Right(Expression, 1) = ")" Then
+                ' The first bracket must close at the last character, so "(a+1)*(a+2)" keeps
+                ' its brackets.
+                a = 0 : b = 0 : c = 0
+                For i = 1 To Expression.Length - 1
+                    Call IsOperation(Mid(Expression, i, 1), a, b, c)
+                    If b = 0 Then Exit Do
+                Next
                 Expression = Mid(Expression, 2, Expression.Length - 2).Trim
             Else
                 Exit Do
@@ -671,14 +683,15 @@ SubModule:
     ''' <summary>
     ''' Scanning right to left, the first top-level "+" or "-" is returned at once, so a-b-c
     ''' splits into (a-b) and c. Only when there is none does the last "*" or "/" seen in the
-    ''' leftward scan stand, so multiplication and division bind tighter than addition.
+    ''' leftward scan stand, so multiplication and division bind tighter than addition. The
+    ''' first character is a sign, not an operator, and is not scanned.
     ''' </summary>
     Private Function F_GetOperatorPos(ByVal Expression As String, ByRef intPos As Integer) As Boolean
         '函数使用说明：该函数用于搜索传入的表达式中是否有算术运算符（“+”、“-”、“*”、“/”）。
         '              并将符号在表达式中的位置赋值给intPos。
         Dim i, a, b, c As Integer, StrOne As String
         i = Expression.Length
-        While (i >= 1)
+        While (i >= 2)
             StrOne = Mid(Expression, i, 1)
             Call IsOperation(StrOne, a, b, c)
             If a = 0 And b = 0 And c = 0 Then
