@@ -479,7 +479,7 @@ Public Class CalculatorExtended
         Dim i As Integer
         Dim cGroupVar As CalcGroup
         Initialize()
-        If Len(sConfiguration.Trim) = 0 Then
+        If Len(Trim(sConfiguration)) = 0 Then
             cFormula = New CalcFormula
             cFormula.Expression = "Price*Quantity"
             cFormula.RangeBegin = CStr(0)
@@ -546,6 +546,7 @@ Public Class CalculatorExtended
             ConfigureCalculatorFormula(sConfigurationString, ControlHeight)
         End If
         If GroupList.Count > 0 Then
+            If Not frmArguments Is Nothing Then frmArguments.Dispose()
             frmArguments = New F_Calculator_Arguments
             frmArguments.Controls.Clear()
             frmArguments.Text = sTollItemName
@@ -560,7 +561,7 @@ Public Class CalculatorExtended
                 gb = New Windows.Forms.GroupBox
                 gb.Font = fControl
                 gb.TabIndex = iTab
-                iTab = iTab + iTab
+                iTab = iTab + 1
                 gb.SetBounds(CONTROL_TOP, GroupItem(i).ControlTop, frmArguments.Width - 24, GroupItem(i).ControlHeight)
                 For j = 0 To GroupItem(i).ControlList.Count - 1
                     Select Case GroupItem(i).ControlType
@@ -581,7 +582,7 @@ Public Class CalculatorExtended
                                 gb.Width / 2 - 12, TextBox.Height)
 
                             TextBox.TabIndex = iTab
-                            iTab = iTab + iTab
+                            iTab = iTab + 1
                             gb.Controls.Add(Label)
                             gb.Controls.Add(TextBox)
                         Case CONTROL_RADIOBOX
@@ -592,7 +593,7 @@ Public Class CalculatorExtended
                             RadioBox.Text = GroupItem(i)(j).CaptionText
                             RadioBox.SetBounds(CONTROL_TOP, CONTROL_TOP + j * ControlHeight, gb.Width - 20, RadioBox.Height)
                             RadioBox.TabIndex = iTab
-                            iTab = iTab + iTab
+                            iTab = iTab + 1
                             If GroupItem(i).Value = 0 And j = 0 Then
                                 '数值没有被选中的情况下，选择第一个Control。
                                 RadioBox.Checked = True
@@ -610,7 +611,7 @@ Public Class CalculatorExtended
                             CheckBox.Text = GroupItem(i)(j).CaptionText
                             CheckBox.SetBounds(CONTROL_TOP, CONTROL_TOP + j * ControlHeight, gb.Width - 20, CheckBox.Height)
                             CheckBox.TabIndex = iTab
-                            iTab = iTab + iTab
+                            iTab = iTab + 1
                             ' A check box starts checked only when the group value equals its
                             ' checked value.
                             If GroupItem(i)(j).Value2 = GroupItem(i).Value Then CheckBox.Checked = True
@@ -689,14 +690,15 @@ Public Class CalculatorExtended
 #Region " Calculation "
     Private sOriginalFormula As String
     Private sCalculateString As String
+    Private iBasicFormulaPos As Long
     Private dblDerivedPrice As Double
     Private frmArguments As F_Calculator_Arguments
     ''' <summary>
     ''' Evaluates the chosen expression by rewriting it as text until no binary operator is left:
     ''' each pass finds one basic "a op b", replaces it with its value, strips brackets around
     ''' positive numbers and turns "--" into "+". Example: "(A+B)*C" with A=1, B=2, C=3 becomes
-    ''' "(3)*C", then "3*C", then "9". Every identical occurrence of the found sub-formula is
-    ''' replaced in the same pass. With no formulas it shows a message and returns 0.
+    ''' "(3)*C", then "3*C", then "9". Only the found sub-formula is replaced, so "A*B" in
+    ''' "A*B+AA*B" leaves "AA*B" whole. With no formulas it shows a message and returns 0.
     ''' </summary>
     Public Function Calculate() As Double
         If FormulaList.Count = 0 Then
@@ -710,7 +712,8 @@ Public Class CalculatorExtended
         sCalculateString = sOriginalFormula
         sFormula = GetBasicFormula()
         Do Until sFormula = Nothing
-            sCalculateString = Replace(sCalculateString, sFormula, CStr(PrepareBasicFormulaCalculation(sFormula)))
+            sCalculateString = Left(sCalculateString, iBasicFormulaPos - 1) & CStr(PrepareBasicFormulaCalculation(sFormula)) _
+                & Mid(sCalculateString, iBasicFormulaPos + Len(sFormula))
             sCalculateString = RemoveBracket(sCalculateString)
             sCalculateString = ReplaceDualMinusWithSinglePlus(sCalculateString)
             sFormula = GetBasicFormula()
@@ -732,47 +735,57 @@ Public Class CalculatorExtended
 
         Dim iBracketLocation As Long
         Dim sTempString As String
+        Dim iDepth As Integer
 
-        ' The innermost bracket is taken first: the first ")" paired with the nearest "(" before
-        ' it. That bracket is worked on alone only if it still holds an operator past its first
-        ' character. Otherwise the whole string is searched.
+        ' The innermost bracket is taken first: the first ")" paired with its "(" before it. That
+        ' bracket is worked on alone only if it still holds an operator past its first character.
+        ' Otherwise it holds a signed number, such as "(-2)", and the next ")" is tried, stepping
+        ' over such pairs inside it. With no bracket left the whole string is searched.
         iBracketLocation = InStr(sCalculateString, ")", CompareMethod.Text)
+NextBracket:
+        iDepth = 0
         If iBracketLocation > 0 Then
             For i = iBracketLocation - 1 To 1 Step -1
-                If Mid(sCalculateString, i, 1) = "(" Then
+                If Mid(sCalculateString, i, 1) = ")" Then iDepth = iDepth + 1
+                If Mid(sCalculateString, i, 1) = "(" And iDepth > 0 Then
+                    iDepth = iDepth - 1
+                ElseIf Mid(sCalculateString, i, 1) = "(" Then
                     sTempString = Mid(sCalculateString, i + 1, iBracketLocation - i - 1)
                     If InStr(sTempString, "*", CompareMethod.Text) > 1 Or InStr(sTempString, "/", CompareMethod.Text) > 1 _
-                                Or InStr(sTempString, "+", CompareMethod.Text) > 1 Or InStr(sTempString, "-", CompareMethod.Text) > 1 Then
+                                Or InStr(sTempString, "+", CompareMethod.Text) > 1 Or InStr(2, sTempString, "-", CompareMethod.Text) > 1 Then
                         Exit For
                     Else
-                        sTempString = sCalculateString
+                        iBracketLocation = InStr(iBracketLocation + 1, sCalculateString, ")", CompareMethod.Text)
+                        GoTo NextBracket
                     End If
                 End If
             Next
         Else
+            i = 0
             sTempString = sCalculateString
         End If
-        ' Operator priority is "*", then "/", then "+", then "-". A match at position 1 is a
-        ' leading sign, which is why each test is "> 1".
+        ' "*" and "/" come first, the leftmost of them first, then "+" and "-" the same way, so
+        ' A/B*C is (A/B)*C and A-B+C is (A-B)+C. A match at position 1, or a "-" after "(", is a
+        ' sign, which is why each test is "> 1" and the "-" search skips them.
         iMultiplicationCharLocation = InStr(sTempString, "*", CompareMethod.Text)
-        If iMultiplicationCharLocation > 1 Then
+        iDivisionCharLocation = InStr(sTempString, "/", CompareMethod.Text)
+        If iMultiplicationCharLocation > 1 And (iDivisionCharLocation = 0 Or iMultiplicationCharLocation < iDivisionCharLocation) Then
             iPreviousOperatorPos = GetPreviousOperationPos(sTempString, iMultiplicationCharLocation)
             iNextOperatorPos = GetNextOperationPos(sTempString, iMultiplicationCharLocation)
             sFormula = Mid(sTempString, iPreviousOperatorPos + 1, iNextOperatorPos - iPreviousOperatorPos - 1)
         Else
-            iDivisionCharLocation = InStr(sTempString, "/", CompareMethod.Text)
             If iDivisionCharLocation > 1 Then
                 iPreviousOperatorPos = GetPreviousOperationPos(sTempString, iDivisionCharLocation)
                 iNextOperatorPos = GetNextOperationPos(sTempString, iDivisionCharLocation)
                 sFormula = Mid(sTempString, iPreviousOperatorPos + 1, iNextOperatorPos - iPreviousOperatorPos - 1)
             Else
                 iAdditionCharLocation = InStr(sTempString, "+", CompareMethod.Text)
-                If iAdditionCharLocation > 1 Then
+                iSubtractionCharLocation = InStr(2, Replace(sTempString, "(-", "(~"), "-", CompareMethod.Text)
+                If iAdditionCharLocation > 1 And (iSubtractionCharLocation = 0 Or iAdditionCharLocation < iSubtractionCharLocation) Then
                     iPreviousOperatorPos = GetPreviousOperationPos(sTempString, iAdditionCharLocation)
                     iNextOperatorPos = GetNextOperationPos(sTempString, iAdditionCharLocation)
                     sFormula = Mid(sTempString, iPreviousOperatorPos + 1, iNextOperatorPos - iPreviousOperatorPos - 1)
                 Else
-                    iSubtractionCharLocation = InStr(sTempString, "-", CompareMethod.Text)
                     If iSubtractionCharLocation > 1 Then
                         iPreviousOperatorPos = GetPreviousOperationPos(sTempString, iSubtractionCharLocation)
                         iNextOperatorPos = GetNextOperationPos(sTempString, iSubtractionCharLocation)
@@ -783,6 +796,8 @@ Public Class CalculatorExtended
                 End If
             End If
         End If
+        ' Where the sub-formula starts in the whole string, so that only it is replaced.
+        iBasicFormulaPos = i + iPreviousOperatorPos + 1
 
         Return sFormula
 
@@ -854,11 +869,12 @@ RestartScan:
     End Function
 
     ''' <summary>
-    ''' Returns 0 when no operator lies before, so the sub-formula starts at character 1.
+    ''' Returns 0 when no operator lies before, so the sub-formula starts at character 1. The
+    ''' first character is a sign, not an operator, and is not scanned.
     ''' </summary>
     Private Function GetPreviousOperationPos(ByVal sFormula As String, ByVal nOperatorPos As Long) As Long
         Dim i As Long
-        For i = nOperatorPos - 1 To 1 Step -1
+        For i = nOperatorPos - 1 To 2 Step -1
             If Mid(sFormula, i, 1) = "*" Or Mid(sFormula, i, 1) = "/" Or Mid(sFormula, i, 1) = "+" _
                         Or Mid(sFormula, i, 1) = "-" Then
                 If (Not Mid(sFormula, i - 1, 2) = "(-" And Not Mid(sFormula, i - 1, 2) = "(+") And _

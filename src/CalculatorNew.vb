@@ -49,7 +49,7 @@ Public Class CalculatorNew
         '功能：对传入的字符型表达式进行计算。
         mclsCalcVariables = e.CalcVariables
         If e.FormulaExpression = Nothing Or Trim(e.FormulaExpression) = "" Then
-            e.LogicResult = True
+            e.StringResult = ""
             Return True
         End If
         Dim i As Integer
@@ -682,9 +682,10 @@ SubModule:
 
     ''' <summary>
     ''' Scanning right to left, the first top-level "+" or "-" is returned at once, so a-b-c
-    ''' splits into (a-b) and c. Only when there is none does the last "*" or "/" seen in the
-    ''' leftward scan stand, so multiplication and division bind tighter than addition. The
-    ''' first character is a sign, not an operator, and is not scanned.
+    ''' splits into (a-b) and c. Only when there is none does the first "*" or "/" seen in the
+    ''' leftward scan stand, so multiplication and division bind tighter than addition and a/b*c
+    ''' splits into (a/b) and c. The first character is a sign, not an operator, and is not
+    ''' scanned.
     ''' </summary>
     Private Function F_GetOperatorPos(ByVal Expression As String, ByRef intPos As Integer) As Boolean
         '函数使用说明：该函数用于搜索传入的表达式中是否有算术运算符（“+”、“-”、“*”、“/”）。
@@ -698,7 +699,7 @@ SubModule:
                 If StrOne = "+" Or StrOne = "-" Then
                     intPos = i
                     Return True
-                ElseIf StrOne = "*" Or StrOne = "/" Then
+                ElseIf (StrOne = "*" Or StrOne = "/") And intPos = 0 Then
                     intPos = i
                 End If
             End If
@@ -727,10 +728,12 @@ SubModule:
             StrOne = Mid(Expression, i, 1)
             Call IsOperation(StrOne, a, b, c)
             If a = 0 And b = 0 And c = 0 Then
-                If Mid(Expression, i, 2) = "or" Then
+                ' An operator stands between spaces or brackets, so a name such as "color" or
+                ' "brand" is not split.
+                If Mid(" " & Expression & " ", i, 4) Like "[ )]or[ (]" Then
                     intPos = i
                     Return True
-                ElseIf Mid(Expression, i, 3) = "and" Then
+                ElseIf Mid(" " & Expression & " ", i, 5) Like "[ )]and[ (]" Then
                     intPos = i
                 End If
             End If
@@ -800,9 +803,9 @@ SubModule:
         Dim pos1 As Integer = 0, pos2 As Integer = 0, pos3 As Integer = 1, pos4 As Integer = 0
         Dim ArrayPos As Integer, i As Integer, StrOne As String
         Dim SplitArray() As String
-        ' Blank input returns Nothing rather than an empty array.
+        ' Blank input returns an empty array, so if(), case(), mid() and datediff() fail.
         If Expression.Trim.Length = 0 Then
-            Return SplitArray
+            Return New String() {}
         End If
         pos3 = 1
         ' Separators inside quotes, round or square brackets are ignored, and parts are not

@@ -50,7 +50,7 @@ Public Class CalculatorExtendedTests
         Assert.Equal({"Large", "2"}, {Calculator.GroupItem(1)(1).VarName, CStr(Calculator.GroupItem(1)(1).Value1)})
         Assert.Equal({0.0, 5.0}, {Calculator.GroupItem(2)(0).Value1, Calculator.GroupItem(2)(0).Value2})
 
-        Calculator.ConfigureCalculator("Toll", 20, True, "")
+        Calculator.ConfigureCalculator("Toll", 20, True)
         Assert.Equal(0, Calculator.GroupList.Count)
         Assert.Equal("Price Quantity", Names(Calculator.CalcCellList))
         Assert.Equal("Price*Quantity", Calculator(0).Expression)
@@ -150,6 +150,16 @@ Public Class CalculatorExtendedTests
         Calculator.ConfigureCalculator("x", 20, True, "1#A#A;1#B#B;1#C#C;5#(A+B)*C")
         Calculator.ReadVariableValueFromString("A|1#B|2#C|3#")
         Assert.Equal(9.0, Calculator.Calculate())
+    End Sub
+
+    <Fact>
+    Public Sub Calculate_WorksEqualOperatorsLeftToRightThroughNegativeSteps()
+        For Each sCase As String In {"B-A+C=4", "B/C*C=3", "A-B-C=-4", "(A-B)-C=-4", "(A-B)*(C+A)=-6", "((A-B)-C)*C=-8", "A*B+BA*B=15"}
+            Dim sFormula As String = sCase.Substring(0, sCase.IndexOf("="c))
+            Calculator.ConfigureCalculator("x", 20, True, "1#A#A;1#B#B;1#C#C;1#BA#BA;5#" & sFormula)
+            Calculator.ReadVariableValueFromString("A|1#B|3#C|2#BA|4#")
+            Assert.Equal(sCase, sFormula & "=" & Calculator.Calculate())
+        Next
     End Sub
 
     <Fact>

@@ -52,6 +52,7 @@ Public Class CalculatorNewTests
         Assert.True(Logic("a>1 and not(b<3) or s=""x""", "a=2", "b=5", "s=y"))
         Assert.False(Logic("a>1 and s=""x""", "a=2", "s=y"))
         Assert.True(Logic("  "))
+        Assert.True(Logic("color>1 and brand<3", "color=2", "brand=1"))
     End Sub
 
     <Fact>
@@ -72,6 +73,7 @@ Public Class CalculatorNewTests
     Public Sub Arithmetic_PrecedenceAssociativityAndFailures()
         Assert.Equal(11.0, Num("a+b*2-1", "a=2", "b=5"))
         Assert.Equal(5.0, Num("10-3-2"))
+        Assert.Equal(4.0, Num("a/b*c", "a=8", "b=4", "c=2"))
         Assert.Equal(7.0, Num("x+a", "t0x=5", "a=2"))
         Assert.Equal(3.0, Num("a +" & vbLf & vbTab & "1", "a=2"))
         Assert.True(NumFails("a/(b-5)", "a=2", "b=5"))
