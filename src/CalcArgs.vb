@@ -118,7 +118,6 @@ Public Class CalcArgs
         args.FormulaExpression = FormulaExpression
         args.FormulaType = Me.FormulaType
         args.IsAddNew = IsAddNew
-        args.FormulaType = Me.FormulaType
         args.ColumnPriorToRow = ColumnPriorToRow
 
         Return args

@@ -300,7 +300,7 @@ Public Class CalculatorExtended
         sVarName = Mid(sValue, 1, iLocation - 1)
         GroupVar.Name = sVarName
         Dim Sections As String = Mid(sValue, iLocation + 1)
-        Dim ControlValues() As String = Sections.Split(CChar("#"))
+        Dim ControlValues() As String = Sections.Split("#"c)
         Dim cTempControl As CalcControl
         Dim i As Integer
         For i = 0 To sCaption.Length - 1
@@ -319,7 +319,7 @@ Public Class CalculatorExtended
     ''' </summary>
     Private Sub AddCheckControl(ByRef GroupVar As CalcGroup, ByVal sTobeDecomposed As String)
         sTobeDecomposed = Mid(sTobeDecomposed, 3)
-        Dim sTemp() As String = sTobeDecomposed.Split(CChar("#"))
+        Dim sTemp() As String = sTobeDecomposed.Split("#"c)
         Dim cTempControl As New CalcControl
         cTempControl.CaptionText = sTemp(0)
         cTempControl.VarName = sTemp(1)
@@ -338,7 +338,6 @@ Public Class CalculatorExtended
         Dim iLocation As Integer
         Dim cCalcVar As CalcVariable
         Dim cFormula As CalcFormula
-        Dim sReturn As String
         Dim i As Integer
 
         sCompondFormula = Mid(sCompondFormula, 3)
@@ -350,7 +349,7 @@ Public Class CalculatorExtended
 
         iLocation = InStr(sCompondFormula, "#", CompareMethod.Text)
         Dim sBound As String = Mid(sCompondFormula, 1, iLocation - 1)
-        Dim bounds() As String = sBound.Split(CChar("|"))
+        Dim bounds() As String = sBound.Split("|"c)
         sCompondFormula = Mid(sCompondFormula, iLocation + 1)
 
         For i = 0 To bounds.Length
@@ -363,7 +362,7 @@ Public Class CalculatorExtended
                 cFormula.Expression = Left(sCompondFormula, iLocation - 1)
             End If
             If i = 0 Then
-                cFormula.RangeBegin = CStr(0)
+                cFormula.RangeBegin = "0"
             Else
                 cFormula.RangeBegin = bounds(i - 1)
             End If
@@ -436,7 +435,7 @@ Public Class CalculatorExtended
         If Len(sVariableValueString) = 0 Then
             Exit Sub
         End If
-        Dim Variables() As String = sVariableValueString.Split(CChar("#"))
+        Dim Variables() As String = sVariableValueString.Split("#"c)
         Dim i As Integer
         Dim iLocation As Long
         Dim sVariableName As String
@@ -482,7 +481,7 @@ Public Class CalculatorExtended
         If Len(Trim(sConfiguration)) = 0 Then
             cFormula = New CalcFormula
             cFormula.Expression = "Price*Quantity"
-            cFormula.RangeBegin = CStr(0)
+            cFormula.RangeBegin = "0"
             cFormula.RangeEnd = NUMBER_INFINITE
             AddFormula(cFormula)
         Else
@@ -516,7 +515,7 @@ Public Class CalculatorExtended
                         Case sFormulaSymbol
                             cFormula = New CalcFormula
                             cFormula.Expression = Mid(sConfig(j), 3)
-                            cFormula.RangeBegin = CStr(0)
+                            cFormula.RangeBegin = "0"
                             cFormula.RangeEnd = NUMBER_INFINITE
                             AddFormula(cFormula)
                     End Select
@@ -680,7 +679,6 @@ Public Class CalculatorExtended
                         Next
                     End If
                 Next
-                cTemp = Nothing
             Next
         Next
         frmArguments.Close()
@@ -887,8 +885,6 @@ RestartScan:
     End Function
     Private Function GetNextOperationPos(ByVal sFormula As String, ByVal nOperatorPos As Long) As Long
         Dim i As Long
-        Dim iLength As Long
-        iLength = Len(sFormula)
         ' Returns Len + 1 when no operator follows, so the sub-formula runs to the end of the
         ' string.
         For i = nOperatorPos + 1 To Len(sFormula)

@@ -4,7 +4,6 @@ Public Class CalculatorNew
     ''' calls running at once on one instance would overwrite each other's variables.
     ''' </summary>
     Dim mclsCalcVariables As CalcVariables
-    Dim sCalculateString As String
 
     Public Function Calculate(ByRef e As CalcArgs) As Boolean
         '功能：对传入的计算表达式进行计算。
@@ -192,7 +191,7 @@ Public Class CalculatorNew
         Expression = Mid(Expression, 6, Expression.Length - 6)
         Dim i As Integer
         Dim sExpressionArray() As String, CaseStr As String
-        Dim IsDoLogic, IsConformCondition As Boolean, Value0 As Double, Value1 As Double
+        Dim IsDoLogic As Boolean, Value0 As Double, Value1 As Double
         Dim PointPos As Integer, Target0 As String, Target1 As String, enumCaseType As FunctionType
         sExpressionArray = F_ExpressionSplit(Expression, ",")
         ' At least a subject, one condition and one result are required.
@@ -273,7 +272,7 @@ Public Class CalculatorNew
                     ' text exactly. Any other condition form fails the call.
                     If Left(sExpressionArray(i), 1) = """" And Right(sExpressionArray(i), 1) = """" Then
                         If CaseStr = Mid(sExpressionArray(i), 2, sExpressionArray(i).Length - 2) Then
-                            IsDoLogic = True : GoTo SubModule
+                            IsDoLogic = True
                         End If
                     ElseIf Left(sExpressionArray(i), 1) = "<" Or Left(sExpressionArray(i), 1) = ">" Then
                         ' Quoting the subject again makes the comparison path treat the left
@@ -281,12 +280,11 @@ Public Class CalculatorNew
                         If Not F_LogicExpressionCalc("""" & CaseStr & """" & sExpressionArray(i), IsDoLogic) Then Return False
                     ElseIf F_IsVariableName(sExpressionArray(i), Value0, Target0) Then
                         If CaseStr = Target0 Then
-                            IsDoLogic = True : GoTo SubModule
+                            IsDoLogic = True
                         End If
                     Else
                         Return False
                     End If
-SubModule:
                     If IsDoLogic = True Then
                         If Not F_NumExpressionCalc(sExpressionArray(i + 1), NumResult) Then Return False
                         Return True
@@ -360,7 +358,7 @@ SubModule:
         '递归函数（内部函数）。计算datediff(...)函数的值，并将其赋值给NumResult，若成功则为True,否则为False。
         Dim SplitExpressionArray() As String, FinishDate As Date, StartDate As Date
         Dim days As Integer, months As Integer
-        Dim years As Integer, Result As Decimal, sResult As String
+        Dim years As Integer, sResult As String
         Dim Resultype As String
         Expression = Mid(Expression, 10, Expression.Length - 10)
         SplitExpressionArray = F_ExpressionSplit(Expression, ",")
@@ -389,18 +387,17 @@ SubModule:
         End If
         ' Years and months come from calendar fields only, ignoring day and time. A first date
         ' in January 2023 and a second in March 2024 give 1 year, and 1*12+2 = 14 months.
-        years = CInt(Microsoft.VisualBasic.DateAndTime.Year(FinishDate)) - CInt(Microsoft.VisualBasic.DateAndTime.Year(StartDate))
+        years = Year(FinishDate) - Year(StartDate)
         If Resultype = "y" Or Resultype = "Y" Then
             NumResult = years
             Return True
         Else
-            months = CInt(Microsoft.VisualBasic.DateAndTime.Month(FinishDate)) - CInt(Microsoft.VisualBasic.DateAndTime.Month(StartDate))
+            months = Month(FinishDate) - Month(StartDate)
             If Resultype = "m" Or Resultype = "M" Then
                 NumResult = years * 12 + months
                 Return True
             Else
-                ' The week settings have no effect on a Day interval.
-                days = CInt(CDec(DateDiff(DateInterval.Day, StartDate, FinishDate, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)))
+                days = CInt(DateDiff(DateInterval.Day, StartDate, FinishDate))
                 If Resultype = "d" Or Resultype = "D" Then
                     NumResult = days
                     Return True
@@ -807,7 +804,6 @@ SubModule:
         If Expression.Trim.Length = 0 Then
             Return New String() {}
         End If
-        pos3 = 1
         ' Separators inside quotes, round or square brackets are ignored, and parts are not
         ' trimmed. a,"x,y",f(b,c) yields three parts. n separators yield n+1 parts, and the
         ' last may be empty.
