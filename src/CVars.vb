@@ -94,7 +94,7 @@ Public Class CalcVariable
 
 #End Region
 
-#Region "Private Properties"
+#Region "Public Properties"
 
   Public Property DataNodeFieldPath() As String
     Get

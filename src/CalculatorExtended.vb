@@ -334,32 +334,32 @@ Public Class CalculatorExtended
     ''' formulas tied to that cell. Example: "4#Area#10|50#E0#E1#E2" gives [0,10) E0, [10,50) E1,
     ''' and [50,Infinite) E2. The text needs one expression more than there are bounds.
     ''' </summary>
-    Private Function GetCompoundFormula(ByVal sCompondFormula As String) As String
+    Private Function GetCompoundFormula(ByVal sCompoundFormula As String) As String
         Dim iLocation As Integer
         Dim cCalcVar As CalcVariable
         Dim cFormula As CalcFormula
         Dim i As Integer
 
-        sCompondFormula = Mid(sCompondFormula, 3)
-        iLocation = InStr(sCompondFormula, "#", CompareMethod.Text)
+        sCompoundFormula = Mid(sCompoundFormula, 3)
+        iLocation = InStr(sCompoundFormula, "#", CompareMethod.Text)
         cCalcVar = New CalcVariable
-        cCalcVar.Name = Left(sCompondFormula, iLocation - 1)
+        cCalcVar.Name = Left(sCompoundFormula, iLocation - 1)
         AddCalcCell(cCalcVar)
-        sCompondFormula = Mid(sCompondFormula, iLocation + 1)
+        sCompoundFormula = Mid(sCompoundFormula, iLocation + 1)
 
-        iLocation = InStr(sCompondFormula, "#", CompareMethod.Text)
-        Dim sBound As String = Mid(sCompondFormula, 1, iLocation - 1)
+        iLocation = InStr(sCompoundFormula, "#", CompareMethod.Text)
+        Dim sBound As String = Mid(sCompoundFormula, 1, iLocation - 1)
         Dim bounds() As String = sBound.Split("|"c)
-        sCompondFormula = Mid(sCompondFormula, iLocation + 1)
+        sCompoundFormula = Mid(sCompoundFormula, iLocation + 1)
 
         For i = 0 To bounds.Length
             cFormula = New CalcFormula
             cFormula.CalcVarName = cCalcVar.Name
             If i = bounds.Length Then
-                cFormula.Expression = sCompondFormula
+                cFormula.Expression = sCompoundFormula
             Else
-                iLocation = InStr(sCompondFormula, "#", CompareMethod.Text)
-                cFormula.Expression = Left(sCompondFormula, iLocation - 1)
+                iLocation = InStr(sCompoundFormula, "#", CompareMethod.Text)
+                cFormula.Expression = Left(sCompoundFormula, iLocation - 1)
             End If
             If i = 0 Then
                 cFormula.RangeBegin = "0"
@@ -372,7 +372,7 @@ Public Class CalculatorExtended
                 cFormula.RangeEnd = bounds(i)
             End If
             AddFormula(cFormula)
-            sCompondFormula = Mid(sCompondFormula, iLocation + 1)
+            sCompoundFormula = Mid(sCompoundFormula, iLocation + 1)
         Next
     End Function
 

@@ -95,7 +95,7 @@ Public Class CalculatorNew
         '功能：递归函数（内部函数）。计算数值型表达式的值。
         Dim pos As Integer, LeftExpression As String, RightExpression As String
         Dim LeftNumResult As Double, RightNumResult As Double
-        Dim operator_Renamed As String, IsNegative As String
+        Dim [Operator] As String, Sign As String
         ' Outer brackets are removed before the sign is read, so "(-a)" is negated. A leading
         ' sign is read only when no operator follows it, so in "-2+3" it belongs to the first
         ' operand, and the brackets after it are removed too, so "-(a+b)" is negated whole.
@@ -103,10 +103,10 @@ Public Class CalculatorNew
         '获得表达式的符号位（正负号）。
         If F_GetOperatorPos(Expression, pos) Then
         ElseIf Left(Expression, 1) = "+" Then
-            IsNegative = "+"
+            Sign = "+"
             Expression = Mid(Expression, 2)
         ElseIf Left(Expression, 1) = "-" Then
-            IsNegative = "-"
+            Sign = "-"
             Expression = Mid(Expression, 2)
         End If
         RemoveBracket(Expression)
@@ -119,13 +119,13 @@ Public Class CalculatorNew
             '入口参数与右入口参数中，并将运算符保存在运算符入口变量中。然后递归调
             '用本函数分别进行左入口参数与右入口参数的计算。
             LeftExpression = Left(Expression, pos - 1)
-            operator_Renamed = Mid(Expression, pos, 1)
+            [Operator] = Mid(Expression, pos, 1)
             RightExpression = Mid(Expression, pos + 1)
             If Not F_NumExpressionCalc(LeftExpression, LeftNumResult) Then Return False
             If Not F_NumExpressionCalc(RightExpression, RightNumResult) Then Return False
             '根据传入的加、减、乘、除运算符，来作相应的计算，并将计算结果放
             '到NumResult中。
-            Select Case operator_Renamed
+            Select Case [Operator]
                 Case "+"
                     NumResult = LeftNumResult + RightNumResult
                 Case "-"
@@ -156,7 +156,7 @@ Public Class CalculatorNew
             If Not F_IsVariableName(Expression, NumResult) Then Return False
         End If
         '将数字转换为与传入的右入口参数的符号相配适的数。
-        If IsNegative = "-" Then NumResult = NumResult * -1
+        If Sign = "-" Then NumResult = NumResult * -1
         Return True
     End Function
 
@@ -359,7 +359,7 @@ Public Class CalculatorNew
         Dim SplitExpressionArray() As String, FinishDate As Date, StartDate As Date
         Dim days As Integer, months As Integer
         Dim years As Integer, sResult As String
-        Dim Resultype As String
+        Dim ResultType As String
         Expression = Mid(Expression, 10, Expression.Length - 10)
         SplitExpressionArray = F_ExpressionSplit(Expression, ",")
         If SplitExpressionArray.Length < 2 Or SplitExpressionArray.Length > 3 Then
@@ -379,26 +379,26 @@ Public Class CalculatorNew
             FinishDate = CDate(sResult)
         End If
         If SplitExpressionArray.Length = 2 Then
-            Resultype = "y"
+            ResultType = "y"
         Else
             ' The unit goes through string evaluation, so it must be a quoted "y", "m" or "d"
             ' (either case) or a variable holding one. Any other unit fails the call.
-            If Not F_StringExpressionCalc(SplitExpressionArray(2), Resultype) Then Return False
+            If Not F_StringExpressionCalc(SplitExpressionArray(2), ResultType) Then Return False
         End If
         ' Years and months come from calendar fields only, ignoring day and time. A first date
         ' in January 2023 and a second in March 2024 give 1 year, and 1*12+2 = 14 months.
         years = Year(FinishDate) - Year(StartDate)
-        If Resultype = "y" Or Resultype = "Y" Then
+        If ResultType = "y" Or ResultType = "Y" Then
             NumResult = years
             Return True
         Else
             months = Month(FinishDate) - Month(StartDate)
-            If Resultype = "m" Or Resultype = "M" Then
+            If ResultType = "m" Or ResultType = "M" Then
                 NumResult = years * 12 + months
                 Return True
             Else
                 days = CInt(DateDiff(DateInterval.Day, StartDate, FinishDate))
-                If Resultype = "d" Or Resultype = "D" Then
+                If ResultType = "d" Or ResultType = "D" Then
                     NumResult = days
                     Return True
                 Else
@@ -414,7 +414,7 @@ Public Class CalculatorNew
         Dim LeftDateValue As String, RightDateValue As String
         Dim LeftNumValue As Double, RightNumValue As Double
         Dim LeftLogicResult As Boolean, RightLogicResult As Boolean
-        Dim operator_Renamed As String, OperatorLength As Integer
+        Dim [Operator] As String, OperatorLength As Integer
         Dim KindOfExpression As FunctionType
         RemoveBracket(Expression)
         '当表达式中有逻辑运算符号 and , or 时．
@@ -456,7 +456,7 @@ Public Class CalculatorNew
                 End If
                 LeftExpression = Left(Expression, pos - 1).Trim
                 RightExpression = Mid(Expression, pos + OperatorLength).Trim
-                operator_Renamed = Mid(Expression, pos, OperatorLength)
+                [Operator] = Mid(Expression, pos, OperatorLength)
                 '尝试将表达式作为现有的过程变量名或流程参数名来处理，并分别将其值赋值给左右数值或日期值。
                 If F_IsVariableName(LeftExpression, LeftNumValue, LeftDateValue) Then
                     If IsDate(LeftDateValue) And Not IsNumeric(LeftDateValue) Then KindOfExpression = FunctionType.DateType
@@ -468,7 +468,7 @@ Public Class CalculatorNew
                     If Not F_StringExpressionCalc(LeftExpression, LeftDateValue) Then Return False
                     If Not F_StringExpressionCalc(RightExpression, RightDateValue) Then Return False
                     If Not IsDate(RightDateValue) Then Return False
-                    Select Case operator_Renamed
+                    Select Case [Operator]
                         Case ">"
                             If CDate(LeftDateValue) > CDate(RightDateValue) Then
                                 LogicResult = True
@@ -497,7 +497,7 @@ Public Class CalculatorNew
                 Else
                     If Not F_NumExpressionCalc(LeftExpression, LeftNumValue) Then Return False
                     If Not F_NumExpressionCalc(RightExpression, RightNumValue) Then Return False
-                    Select Case operator_Renamed
+                    Select Case [Operator]
                         Case ">"
                             If LeftNumValue > RightNumValue Then
                                 LogicResult = True
@@ -591,16 +591,16 @@ Public Class CalculatorNew
         '              这对括号相配的最右边的括号，使运算不受括号
         '              的影响。
         '如果表达式最左与最右边有多个括号则删除所有括号．
-        Dim i, a, b, c As Integer
+        Dim i, InQuote, RoundDepth, SquareDepth As Integer
         Do
             Expression = Expression.Trim
             If Left(Expression, 1) = "(" And Right(Expression, 1) = ")" Then
                 ' The first bracket must close at the last character, so "(a+1)*(a+2)" keeps
                 ' its brackets.
-                a = 0 : b = 0 : c = 0
+                InQuote = 0 : RoundDepth = 0 : SquareDepth = 0
                 For i = 1 To Expression.Length - 1
-                    Call IsOperation(Mid(Expression, i, 1), a, b, c)
-                    If b = 0 Then Exit Do
+                    Call IsOperation(Mid(Expression, i, 1), InQuote, RoundDepth, SquareDepth)
+                    If RoundDepth = 0 Then Exit Do
                 Next
                 Expression = Mid(Expression, 2, Expression.Length - 2).Trim
             Else
@@ -661,12 +661,12 @@ Public Class CalculatorNew
     ''' found. The rightmost top-level one is returned.
     ''' </summary>
     Private Function F_GetWordPos(ByVal Expression As String, ByVal Word As String, ByRef intPos As Integer) As Boolean
-        Dim i, a, b, c As Integer, StrOne As String
+        Dim i, InQuote, RoundDepth, SquareDepth As Integer, StrOne As String
         i = Expression.Length
         While (i >= 1)
             StrOne = Mid(Expression, i, 1)
-            Call IsOperation(StrOne, a, b, c)
-            If a = 0 And b = 0 And c = 0 Then
+            Call IsOperation(StrOne, InQuote, RoundDepth, SquareDepth)
+            If InQuote = 0 And RoundDepth = 0 And SquareDepth = 0 Then
                 If StrOne = Word Then
                     intPos = i
                     Return True
@@ -687,12 +687,12 @@ Public Class CalculatorNew
     Private Function F_GetOperatorPos(ByVal Expression As String, ByRef intPos As Integer) As Boolean
         '函数使用说明：该函数用于搜索传入的表达式中是否有算术运算符（“+”、“-”、“*”、“/”）。
         '              并将符号在表达式中的位置赋值给intPos。
-        Dim i, a, b, c As Integer, StrOne As String
+        Dim i, InQuote, RoundDepth, SquareDepth As Integer, StrOne As String
         i = Expression.Length
         While (i >= 2)
             StrOne = Mid(Expression, i, 1)
-            Call IsOperation(StrOne, a, b, c)
-            If a = 0 And b = 0 And c = 0 Then
+            Call IsOperation(StrOne, InQuote, RoundDepth, SquareDepth)
+            If InQuote = 0 And RoundDepth = 0 And SquareDepth = 0 Then
                 If StrOne = "+" Or StrOne = "-" Then
                     intPos = i
                     Return True
@@ -719,12 +719,12 @@ Public Class CalculatorNew
         '              “or”。并将符号在表达式中的起始位置赋值给intPos。
         '              特别：若同时有“and”、“or”当成“or”来处理。
 
-        Dim i, a, b, c As Integer, StrOne As String
+        Dim i, InQuote, RoundDepth, SquareDepth As Integer, StrOne As String
         i = Expression.Length
         While (i >= 1)
             StrOne = Mid(Expression, i, 1)
-            Call IsOperation(StrOne, a, b, c)
-            If a = 0 And b = 0 And c = 0 Then
+            Call IsOperation(StrOne, InQuote, RoundDepth, SquareDepth)
+            If InQuote = 0 And RoundDepth = 0 And SquareDepth = 0 Then
                 ' An operator stands between spaces or brackets, so a name such as "color" or
                 ' "brand" is not split.
                 If Mid(" " & Expression & " ", i, 4) Like "[ )]or[ (]" Then
@@ -746,12 +746,12 @@ Public Class CalculatorNew
     Private Function F_GetComparePos(ByVal Expression As String, ByRef intPos As Integer) As Boolean
         '函数使用说明：该函数用于搜索传入的表达式中是否有逻辑符号（主要用于：“>”、“<”）。
         '              并将符号在表达式中的起始位置赋值给intPos。
-        Dim i, a, b, c As Integer, StrOne As String
+        Dim i, InQuote, RoundDepth, SquareDepth As Integer, StrOne As String
         i = Expression.Length
         While (i >= 1)
             StrOne = Mid(Expression, i, 1)
-            Call IsOperation(StrOne, a, b, c)
-            If a = 0 And b = 0 And c = 0 Then
+            Call IsOperation(StrOne, InQuote, RoundDepth, SquareDepth)
+            If InQuote = 0 And RoundDepth = 0 And SquareDepth = 0 Then
                 If StrOne = "<" Then
                     ' A "<" followed by ">" belongs to "<>" and is left for the equality
                     ' search.
@@ -778,12 +778,12 @@ Public Class CalculatorNew
         '函数使用说明：该函数用于搜索传入的表达式中是否有逻辑符号（主要用于：“=”、“<>”）。
         '              并将符号在表达式中的起始位置赋值给intPos。
 
-        Dim i, a, b, c As Integer, StrOne As String
+        Dim i, InQuote, RoundDepth, SquareDepth As Integer, StrOne As String
         i = Expression.Length
         While (i >= 1)
             StrOne = Mid(Expression, i, 1)
-            Call IsOperation(StrOne, a, b, c)
-            If a = 0 And b = 0 And c = 0 Then
+            Call IsOperation(StrOne, InQuote, RoundDepth, SquareDepth)
+            If InQuote = 0 And RoundDepth = 0 And SquareDepth = 0 Then
                 If StrOne = "=" Or Mid(Expression, i, 2) = "<>" Then
                     intPos = i
                     Return True
@@ -797,7 +797,7 @@ Public Class CalculatorNew
     Private Function F_ExpressionSplit(ByVal Expression As String, ByVal Word As String) As String()
         '函数使用说明：该函数用于将Expression中包含单词“Word”的分隔符进行分隔，
         '              并存入到一个数组中并返回该数组。
-        Dim pos1 As Integer = 0, pos2 As Integer = 0, pos3 As Integer = 1, pos4 As Integer = 0
+        Dim InQuote As Integer = 0, RoundDepth As Integer = 0, PartStart As Integer = 1, SquareDepth As Integer = 0
         Dim ArrayPos As Integer, i As Integer, StrOne As String
         Dim SplitArray() As String
         ' Blank input returns an empty array, so if(), case(), mid() and datediff() fail.
@@ -809,18 +809,18 @@ Public Class CalculatorNew
         ' last may be empty.
         For i = 1 To Expression.Length
             StrOne = Mid(Expression, i, 1)
-            Call IsOperation(StrOne, pos1, pos2, pos4)
-            If StrOne = Word And pos1 = 0 And pos2 = 0 And pos4 = 0 Then
+            Call IsOperation(StrOne, InQuote, RoundDepth, SquareDepth)
+            If StrOne = Word And InQuote = 0 And RoundDepth = 0 And SquareDepth = 0 Then
                 '要保持数组原来的内容不改变，所以ReDim要加Preserve
                 ArrayPos += 1
                 ReDim Preserve SplitArray(0 To ArrayPos - 1)
-                SplitArray(ArrayPos - 1) = Mid(Expression, pos3, i - pos3)
-                pos3 = i + 1
+                SplitArray(ArrayPos - 1) = Mid(Expression, PartStart, i - PartStart)
+                PartStart = i + 1
             End If
         Next i
         ArrayPos += 1
         ReDim Preserve SplitArray(0 To ArrayPos - 1)
-        SplitArray(ArrayPos - 1) = Mid(Expression, pos3)
+        SplitArray(ArrayPos - 1) = Mid(Expression, PartStart)
         Return SplitArray
     End Function
 
@@ -834,32 +834,32 @@ Public Class CalculatorNew
     End Sub
 
     ''' <summary>
-    ''' a1 toggles on each double quote. a2 and a3 count round and square brackets and are
-    ''' ignored while a1 is 1. Callers treat a character as top level only when all three are 0.
-    ''' In a right-to-left scan the counts go negative inside brackets, which still reads as
-    ''' nonzero.
+    ''' InQuote toggles on each double quote. RoundDepth and SquareDepth count round and square
+    ''' brackets and are ignored while InQuote is 1. Callers treat a character as top level only
+    ''' when all three are 0. In a right-to-left scan the counts go negative inside brackets,
+    ''' which still reads as nonzero.
     ''' </summary>
-    Private Sub IsOperation(ByVal strChar As String, ByRef a1 As Integer, _
-                        ByRef a2 As Integer, ByRef a3 As Integer)
+    Private Sub IsOperation(ByVal strChar As String, ByRef InQuote As Integer, _
+                        ByRef RoundDepth As Integer, ByRef SquareDepth As Integer)
         '功能：判断一个字符是否是运算符（包括：双引号、括号）。
         '      如果是表达式中的运算符，向程序返回该运算符。
         '      双引号：用于计算表达式时，判断表达式中这对双引号中的内容
         '              是变量的固定值，双引号中的内容是不会被当做运算符。
         Select Case strChar
             Case """"
-                If a1 = 1 Then
-                    a1 = 0
+                If InQuote = 1 Then
+                    InQuote = 0
                 Else
-                    a1 = 1
+                    InQuote = 1
                 End If
             Case "("
-                If a1 = 0 Then a2 += 1
+                If InQuote = 0 Then RoundDepth += 1
             Case ")"
-                If a1 = 0 Then a2 -= 1
+                If InQuote = 0 Then RoundDepth -= 1
             Case "["
-                If a1 = 0 Then a3 += 1
+                If InQuote = 0 Then SquareDepth += 1
             Case "]"
-                If a1 = 0 Then a3 -= 1
+                If InQuote = 0 Then SquareDepth -= 1
         End Select
     End Sub
 End Class
